@@ -38,7 +38,7 @@ Namespace IO.Serial.Devices.Control.Session
             m_objMessage = objMsg
         End Sub
 
-        Public Overloads Function canClearSession(ByVal session_id As String) As Boolean
+        Public Overloads Overrides Function canClearSession(ByVal session_id As String) As Boolean
             Return True
         End Function
         ''' <summary>
@@ -47,7 +47,7 @@ Namespace IO.Serial.Devices.Control.Session
         ''' <param name="session_id">Session ID (index in this case)</param>
         ''' <returns>TRUE or FALSE</returns>
         ''' <remarks></remarks>
-        Public Overloads Function clearSession(ByVal session_id As String) As Boolean
+        Public Overloads Overrides Function clearSession(ByVal session_id As String) As Boolean
 
             Dim c As New commsWeighSession
 
@@ -81,7 +81,7 @@ Namespace IO.Serial.Devices.Control.Session
         ''' <param name="count">Returns the total number of sessions found in the array</param>
         ''' <returns>Array of type struct_SessionObj() containing session info.</returns>
         ''' <remarks></remarks>
-        Public Overloads Function listSessions(ByRef count As Integer) As struct_SessionObj()
+        Public Overloads Overrides Function listSessions(ByRef count As Integer) As struct_SessionObj()
             Dim s1 As commsWeighSession = New commsWeighSession
             Dim dte As Date
             Dim exists As Boolean
@@ -138,7 +138,7 @@ Namespace IO.Serial.Devices.Control.Session
             Return m_aSess
         End Function
 
-        Public Overloads Function setSession(ByVal session_id As String) As Boolean
+        Public Overloads Overrides Function setSession(ByVal session_id As String) As Boolean
             Return True
         End Function
 
@@ -149,7 +149,7 @@ Namespace IO.Serial.Devices.Control.Session
         ''' <param name="dst">Records array</param>
         ''' <returns>Number of records downloaded.</returns>
         ''' <remarks></remarks>
-        Public Overloads Function getSessionRecords(ByVal session_id As String, ByRef dst As dsSession) As Integer
+        Public Overloads Overrides Function getSessionRecords(ByVal session_id As String, ByRef dst As dsSession) As Integer
             Dim c As New commsWeighSession
             For i As Integer = 0 To m_aSess.GetUpperBound(0)
                 If m_aSess(i).id.Equals(session_id) Then
@@ -165,7 +165,7 @@ Namespace IO.Serial.Devices.Control.Session
         ''' </summary>
         ''' <returns>TRUE or FALSE.</returns>
         ''' <remarks></remarks>
-        Public Overloads Function connect() As Boolean
+        Public Overloads Overrides Function connect() As Boolean
             Dim abortCounter As Integer = 0
 
             ' When already connected, this returns True without probing the scales.
@@ -194,7 +194,7 @@ Namespace IO.Serial.Devices.Control.Session
         '''     Disconnect from the scales.
         ''' </summary>
         ''' <remarks></remarks>
-        Public Overloads Sub disConnect()
+        Public Overloads Overrides Sub disConnect()
             Closedown()
             m_isConnected = False
         End Sub
@@ -204,7 +204,7 @@ Namespace IO.Serial.Devices.Control.Session
         ''' <value></value>
         ''' <returns>TRUE or FALSE</returns>
         ''' <remarks></remarks>
-        Public Overloads ReadOnly Property isConnected() As Boolean
+        Public Overloads Overrides ReadOnly Property isConnected() As Boolean
             Get
                 Return m_isConnected
             End Get
