@@ -7,7 +7,7 @@ Public Class frmMain
     Inherits Form
     Implements IMessage
 
-    Friend WithEvents cboDevice As New ComboBox
+    Friend cboDevice As New ComboBox
     Friend WithEvents btnConnect As New Button
     Friend WithEvents btnDisconnect As New Button
     Friend WithEvents btnDownload As New Button
