@@ -18,7 +18,7 @@ Public Class SessionTests
             "R|2026-12-01 08:31:00|982000123456789|A101|4525|3|" & vbLf &
             "R|2026-12-01 08:36:00||A103|3990|2|no tag" & vbLf &
             "R|2026-12-01 08:40:00|951000000004321|A104|4100|4|lame" & vbLf &
-            "S|2026-12-02 14:05:00|Weaners" & vbLf &
+            "S|2026-12-02 14:05:20|Weaners" & vbLf &
             "R|2026-12-02 14:06:00|951000000004322|W1|2875|3|" & vbLf)
         Environment.SetEnvironmentVariable("WSTALK_STORE", m_store)
         m_form = New frmMain
@@ -66,7 +66,7 @@ Public Class SessionTests
         Assert.AreEqual(2, count)
         Assert.AreEqual({"North Paddock", "Weaners"}, sessions.Select(Function(s) s.name).ToArray())
         Assert.AreEqual({"0", "1"}, sessions.Select(Function(s) s.id).ToArray())
-        Assert.AreEqual({New Date(2026, 12, 1, 8, 30, 0), New Date(2026, 12, 2, 14, 5, 0)}, sessions.Select(Function(s) s.date).ToArray())
+        Assert.AreEqual({New Date(2026, 12, 1, 8, 30, 0), New Date(2026, 12, 2, 14, 5, 20)}, sessions.Select(Function(s) s.date).ToArray())
     End Sub
 
     <Test>

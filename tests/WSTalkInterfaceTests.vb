@@ -1,11 +1,11 @@
 <TestFixture>
 Public Class WSTalkInterfaceTests
 
-    <Test>
-    Public Sub DatesPackAndComeBackWithoutSeconds()
+    <Test, SetCulture("en-US")>
+    Public Sub DatesPackAndComeBackInAMonthFirstCulture()
         Dim dt As Date = New Date(2001, 2, 3, 4, 5, 6)
         Assert.AreEqual(35006706, WSTalkInterface.WSDateFromDateTime(dt))
-        Assert.AreEqual(New Date(2001, 2, 3, 4, 5, 0), WSTalkInterface.DateTimeFromWSDate(35006706))
+        Assert.AreEqual(dt, WSTalkInterface.DateTimeFromWSDate(35006706))
     End Sub
 
     <Test>

@@ -55,7 +55,7 @@ Namespace IO.Serial.Devices.Control.Session
 
                 c.dateTime = 0
                 ' Sessions are identified to the DLL by packed date and name. The date here came
-                ' through DateTimeFromWSDate, so its seconds are zero.
+                ' through DateTimeFromWSDate, which keeps its seconds.
                 For i As Integer = 0 To m_aSess.GetUpperBound(0)
                     If m_aSess(i).id.Equals(session_id) Then
                         c.dateTime = WSDateFromDateTime(m_aSess(i).date)
@@ -566,8 +566,7 @@ Module WSTalkInterface
         Dim DateVal As DateTime
         Dim tmp As Integer = ival
 
-        ' The first division discards seconds, so every date from here ends in :00. Example:
-        ' 35006706 gives 3 Feb 2001 04:05:00.
+        ' The seconds are ival Mod 60. Example: 35006706 gives 3 Feb 2001 04:05:06.
         tmp = Int(tmp / 60)
         rmin = tmp Mod 60
         tmp = Int(tmp / 60)
@@ -579,12 +578,11 @@ Module WSTalkInterface
         tmp = Int(tmp / 12)
         ryear = tmp + 2000
 
-        ' CDate reads this day-first string in the current culture's date order, so this
-        ' relies on a day-first culture. A packed day that does not exist in its month, such
-        ' as 31 April, makes CDate throw.
-        datestr = CStr(rday) & "/" & CStr(rmon) & "/" & CStr(ryear) & " " & CStr(rhr) & ":" & CStr(rmin) & ":00"
+        ' This day-first string is read day-first whatever the culture. A packed day that does
+        ' not exist in its month, such as 31 April, makes ParseExact throw.
+        datestr = CStr(rday) & "/" & CStr(rmon) & "/" & CStr(ryear) & " " & CStr(rhr) & ":" & CStr(rmin) & ":" & CStr(ival Mod 60)
 
-        DateVal = CDate(datestr)
+        DateVal = Date.ParseExact(datestr, "d/M/yyyy H:m:s", Globalization.CultureInfo.InvariantCulture)
         DateTimeFromWSDate = DateVal
     End Function
 
