@@ -87,14 +87,16 @@ Public Class SessionTests
 
     <Test>
     Public Sub DeleteErasesTheSessionFromTheScales()
-        connectAndSelect(0)
+        ' The logger lists North Paddock twice, so a default slot stands before Weaners.
+        File.WriteAllText(m_store, "S|2026-12-01 08:30:00|North Paddock" & vbLf & File.ReadAllText(m_store))
+        connectAndSelect(1)
 
         m_form.btnDelete.PerformClick()
 
         Assert.AreEqual(1, m_form.lvSessions.Items.Count)
-        Assert.AreEqual("Weaners", m_form.lvSessions.Items(0).SubItems(1).Text)
-        StringAssert.DoesNotContain("North Paddock", File.ReadAllText(m_store))
-        StringAssert.Contains("Session North Paddock Erased.", statusLines())
+        Assert.AreEqual("North Paddock", m_form.lvSessions.Items(0).SubItems(1).Text)
+        StringAssert.DoesNotContain("Weaners", File.ReadAllText(m_store))
+        StringAssert.Contains("Session Weaners Erased.", statusLines())
     End Sub
 
     <Test>

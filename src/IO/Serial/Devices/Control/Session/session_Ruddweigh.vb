@@ -57,7 +57,7 @@ Namespace IO.Serial.Devices.Control.Session
                 ' Sessions are identified to the DLL by packed date and name. The date here came
                 ' through DateTimeFromWSDate, which keeps its seconds.
                 For i As Integer = 0 To m_aSess.GetUpperBound(0)
-                    If m_aSess(i).id.Equals(session_id) Then
+                    If session_id.Equals(m_aSess(i).id) Then
                         c.dateTime = WSDateFromDateTime(m_aSess(i).date)
                         c.SessionName = m_aSess(i).name
                         Exit For
@@ -101,13 +101,13 @@ Namespace IO.Serial.Devices.Control.Session
                 While (m_res = 0)
                     dte = DateTimeFromWSDate(s1.dateTime)
                     ' The array grows for every entry returned, duplicates included, so an id is
-                    ' the entry's position in the logger's listing. A duplicate name leaves its
-                    ' slot at default values.
+                    ' the entry's position in the logger's listing. A duplicate name and date
+                    ' leaves its slot at default values.
                     ReDim Preserve m_aSess(count)
 
                     exists = False
                     For i As Integer = 0 To m_aSess.GetUpperBound(0)
-                        If m_aSess(i).name = s1.SessionName Then
+                        If m_aSess(i).name = s1.SessionName AndAlso m_aSess(i).date = dte Then
                             exists = True
                             Exit For
                         End If
@@ -152,7 +152,7 @@ Namespace IO.Serial.Devices.Control.Session
         Public Overloads Overrides Function getSessionRecords(ByVal session_id As String, ByRef dst As dsSession) As Integer
             Dim c As New commsWeighSession
             For i As Integer = 0 To m_aSess.GetUpperBound(0)
-                If m_aSess(i).id.Equals(session_id) Then
+                If session_id.Equals(m_aSess(i).id) Then
                     c.dateTime = WSDateFromDateTime(m_aSess(i).date)
                     c.SessionName = m_aSess(i).name
                     Return getWeighSession(c, dst)
