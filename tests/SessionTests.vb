@@ -17,7 +17,7 @@ Public Class SessionTests
             "S|2026-12-01 08:30:00|North Paddock" & vbLf &
             "R|2026-12-01 08:31:00|982000123456789|A101|4525|3|" & vbLf &
             "R|2026-12-01 08:36:00||A103|3990|2|no tag" & vbLf &
-            "R|2026-12-01 08:40:00|951000000004321|A104|4100|4|lame" & vbLf &
+            "R|2026-12-01 08:40:00|036000000004321|A104|4100|4|lame" & vbLf &
             "S|2026-12-02 14:05:20|Weaners" & vbLf &
             "R|2026-12-02 14:06:00|951000000004322|W1|2875|3|" & vbLf)
         Environment.SetEnvironmentVariable("WSTALK_STORE", m_store)
@@ -76,7 +76,7 @@ Public Class SessionTests
         m_form.btnDownload.PerformClick()
 
         Dim rows = m_form.m_ds.SessionRecord.Rows.Cast(Of DataRow)().ToArray()
-        Assert.AreEqual({"982 000123456789", "951 000000004321"}, rows.Select(Function(r) r("EID")).ToArray())
+        Assert.AreEqual({"982 000123456789", "036 000000004321"}, rows.Select(Function(r) r("EID")).ToArray())
         Assert.AreEqual({"A101", "A104"}, rows.Select(Function(r) r("VisualTag")).ToArray())
         Assert.AreEqual({4525.0, 4100.0}, rows.Select(Function(r) r("Weight")).ToArray())
         Assert.AreEqual("lame", rows(1)("Notes"))

@@ -246,7 +246,7 @@ Namespace IO.Serial.Devices.Control.Session
                 m_res = RetrieveWeighSession(w, session, 1)
 
                 ' The call above, given the session header, returns the first record. A failure
-                ' here also marks the link as disconnected.
+                ' here, but not an empty session, also marks the link as disconnected.
                 If m_res = SUCCESS Then
                     Dim record As String = Format(dt, "dddd dd MMM yyyy hh:mm:ss")
                     Dim mb As String = ""
@@ -279,6 +279,7 @@ Namespace IO.Serial.Devices.Control.Session
                             ' is unpacked again as raw text.
                             E = CStr(CLng(E))
                         Catch
+                            E = Space(17)
                             UnpackEID(w.eTag, E)
                             E = TrimNulls(E)
 
@@ -287,9 +288,11 @@ Namespace IO.Serial.Devices.Control.Session
 
                         sTime = DateTimeFromWSDate(w.dateTime)
 
-                        ' A record whose tag reads as zero is counted in total and reported, but
-                        ' is not added to the dataset.
-                        If CLng(E) <> 0 Then
+                        ' A record whose tag is not a number or reads as zero is counted in total
+                        ' and reported, but is not added to the dataset.
+                        If IsNumeric(E) AndAlso CLng(E) <> 0 Then
+                            ' The regex needs 15 digits, so the zeros stripped below that go back.
+                            E = E.PadLeft(15, "0"c)
                             formatEID(E, n)
                             ' cnt numbers only the rows added; total counts every record, ignored
                             ' ones included.
@@ -336,7 +339,7 @@ Namespace IO.Serial.Devices.Control.Session
                     End If
                 Else
                     checkResult()
-                    m_isConnected = False
+                    m_isConnected = (m_res = END_OF_DATA)
                 End If
                 Return cnt
             End If
