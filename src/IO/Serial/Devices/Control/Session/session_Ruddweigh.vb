@@ -66,7 +66,7 @@ Namespace IO.Serial.Devices.Control.Session
 
                 ' Compare 0 matches SUBCMD_SPECIFIC. Only a SUCCESS return counts as erased, and
                 ' the cached list is not updated.
-                If EraseWeighSession(c, 0) = 0 Then
+                If EraseWeighSession(c, SUBCMD_SPECIFIC) = SUCCESS Then
                     Message.StatusMessage("Session " & c.SessionName & " Erased.")
                     Return True
                 End If
@@ -97,8 +97,8 @@ Namespace IO.Serial.Devices.Control.Session
             If m_isConnected Then
                 ' Compare value 1 is SUBCMD_FROM and s1 holds packed date 0, so s1 serves as both
                 ' the pivot and the output.
-                m_res = ListWeighSessions(s1, s1, 1)
-                While (m_res = 0)
+                m_res = ListWeighSessions(s1, s1, SUBCMD_FROM)
+                While (m_res = SUCCESS)
                     dte = DateTimeFromWSDate(s1.dateTime)
                     ' The array grows for every entry returned, duplicates included, so an id is
                     ' the entry's position in the logger's listing. A duplicate name and date
@@ -122,9 +122,9 @@ Namespace IO.Serial.Devices.Control.Session
                         End With
                     End If
 
-                    ' A null pivot with SUBCMD_SPECIFIC steps to the next session; any non-zero
+                    ' A null pivot with SUBCMD_FROM steps to the next session; any non-zero
                     ' result ends the loop.
-                    m_res = ListWeighSessionsNullPtr(s1, SUBCMD_SPECIFIC, 1)
+                    m_res = ListWeighSessionsNullPtr(s1, 0, SUBCMD_FROM)
 
                     System.Windows.Forms.Application.DoEvents()
 
@@ -171,9 +171,9 @@ Namespace IO.Serial.Devices.Control.Session
             ' When already connected, this returns True without probing the scales.
             If Not m_isConnected Then
                 Do
-                    ' FindScales is passed SUCCESS (0) as the port number. Any non-negative result
+                    ' FindScales is passed port number 0. Any non-negative result
                     ' counts as found, since all error codes are negative.
-                    m_isConnected = (FindScales(SUCCESS) >= SUCCESS)
+                    m_isConnected = (FindScales(0) >= SUCCESS)
                     ' The pause follows every attempt, so a failed connect takes about 500 ms.
                     System.Threading.Thread.Sleep(250)
 
@@ -243,7 +243,7 @@ Namespace IO.Serial.Devices.Control.Session
                 w.Initialize()
 
                 'Retrieve the session
-                m_res = RetrieveWeighSession(w, session, 1)
+                m_res = RetrieveWeighSession(w, session, SUBCMD_FROM)
 
                 ' The call above, given the session header, returns the first record. A failure
                 ' here, but not an empty session, also marks the link as disconnected.
@@ -319,9 +319,9 @@ Namespace IO.Serial.Devices.Control.Session
                         Message.StatusMessage(total.ToString & ") " & mb & Format(sTime, "dd/MM/yyyy hh:mm:ss") & " EID " & E & ", VID " & TrimNulls(w.pTag) & ", WEIGHT " & CStr((w.aweight / 10)) & _
                             ", COND " & CStr(w.condition) & ", NOTES " & TrimNulls(w.text))
 
-                        ' Passing a null session pointer with SUBCMD_SPECIFIC fetches the next
+                        ' Passing a null session pointer with SUBCMD_FROM fetches the next
                         ' record. The loop ends at END_OF_DATA or on any error code.
-                        m_res = RetrieveWeighSessionNullPtr(w, SUBCMD_SPECIFIC, 1)
+                        m_res = RetrieveWeighSessionNullPtr(w, 0, SUBCMD_FROM)
 
                         ' Keeps the form responsive during the transfer. Events handled here can
                         ' re-enter this class while the loop runs.
