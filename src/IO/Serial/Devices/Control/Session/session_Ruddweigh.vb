@@ -248,10 +248,9 @@ Namespace IO.Serial.Devices.Control.Session
                 ' The call above, given the session header, returns the first record. A failure
                 ' here, but not an empty session, also marks the link as disconnected.
                 If m_res = SUCCESS Then
-                    Dim record As String = Format(dt, "dddd dd MMM yyyy hh:mm:ss")
                     Dim mb As String = ""
 
-                    Message.StatusMessage("Downloading session: " & record & ", '" & session.SessionName & "' data.")
+                    Message.StatusMessage("Downloading session: " & Format(dt, "dddd dd MMM yyyy hh:mm:ss") & ", '" & session.SessionName & "' data.")
 
                     Do While (m_res = SUCCESS)
 
@@ -259,9 +258,7 @@ Namespace IO.Serial.Devices.Control.Session
                         Dim notes As String
                         Dim condition As Int16
                         Dim sWeight As Double
-                        Dim sID As Integer
                         Dim sTime As Date
-                        Dim sTag As String
                         Dim sComment As String
 
                         ' UnpackEID writes into this string, so it must be pre-sized to 17
@@ -307,10 +304,7 @@ Namespace IO.Serial.Devices.Control.Session
                             condition = w.condition
                             sWeight = w.aweight
 
-                            sTag = session.SessionName
-                            sID = 1
-
-                            t.AddSessionRecordRow(sTag, E, cnt, sWeight, sTime, sComment, sWeight.ToString, condition.ToString, notes, "")
+                            t.AddSessionRecordRow(session.SessionName, E, cnt, sWeight, sTime, sComment, sWeight.ToString, condition.ToString, notes, "")
                         Else
                             mb = "Ignored: "
                             Message.StatusMessage(total.ToString & ") Record Ignored: No EID tag!")
@@ -566,7 +560,6 @@ Module WSTalkInterface
     Function DateTimeFromWSDate(ByVal ival As Integer) As Date
         Dim rmin, rhr, rday, rmon, ryear As Short
         Dim datestr As String
-        Dim DateVal As DateTime
         Dim tmp As Integer = ival
 
         ' The seconds are ival Mod 60. Example: 35006706 gives 3 Feb 2001 04:05:06.
@@ -585,8 +578,7 @@ Module WSTalkInterface
         ' not exist in its month, such as 31 April, makes ParseExact throw.
         datestr = CStr(rday) & "/" & CStr(rmon) & "/" & CStr(ryear) & " " & CStr(rhr) & ":" & CStr(rmin) & ":" & CStr(ival Mod 60)
 
-        DateVal = Date.ParseExact(datestr, "d/M/yyyy H:m:s", Globalization.CultureInfo.InvariantCulture)
-        DateTimeFromWSDate = DateVal
+        DateTimeFromWSDate = Date.ParseExact(datestr, "d/M/yyyy H:m:s", Globalization.CultureInfo.InvariantCulture)
     End Function
 
     '*****
